@@ -959,6 +959,10 @@ Public Class frmPrintPreview
         If Wait Then Exit Sub
         PageSetup()
     End Sub
+    Private Sub mnuPrintSetup_Click(sender As Object, e As EventArgs) Handles mnuPrintSetup.Click
+        If Wait Then Exit Sub
+        PrinterSetup()
+    End Sub
 
 
     Private Sub mnuExit_Click(sender As Object, e As EventArgs) Handles mnuExit.Click
