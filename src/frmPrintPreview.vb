@@ -582,7 +582,7 @@ Public Class frmPrintPreview
         End With
         Try
             For i As Integer = 0 To TypeIndex - 1
-                Dim filename As String = PanelDir & "\" & PanelTypeName(i) & ".bmp"
+                Dim filename As String = IO.Path.Combine(PanelDir, PanelTypeName(i) & ".bmp")
                 If IO.File.Exists(filename) Then IO.File.Delete(filename)
                 PanelTypeDocument(i).Save(filename)
             Next

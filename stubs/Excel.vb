@@ -57,7 +57,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
         Public Function Open(ByVal fileName As String) As Workbook
             Using s As System.IO.Stream = System.IO.File.OpenRead(fileName)
-                app.Active = New Workbook(New HSSFWorkbook(s), System.IO.Path.GetFileName(fileName), fileName)
+                app.Active = New Workbook(New HSSFWorkbook(s), Global.PBPrint.OfficeFile.LeafName(fileName), fileName)
             End Using
             Return app.Active
         End Function
@@ -85,12 +85,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
         ''' <summary>Writes the workbook; a name without an extension gets ".xls".</summary>
         Public Sub SaveAs(ByVal fileName As String)
-            If System.IO.Path.GetExtension(fileName) = "" Then fileName &= ".xls"
+            If Not Global.PBPrint.OfficeFile.LeafName(fileName).Contains(".") Then fileName &= ".xls"
             Using s As System.IO.Stream = System.IO.File.Create(fileName)
                 book.Write(s)
             End Using
             fullName = fileName
-            Name = System.IO.Path.GetFileName(fileName)
+            Name = Global.PBPrint.OfficeFile.LeafName(fileName)
         End Sub
 
         Public Sub Close()
@@ -120,7 +120,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
         ''' <summary>Puts the clipboard picture with its top-left corner at the selected cell.</summary>
         Public Sub PasteSpecial(Optional ByVal format As Object = Nothing)
-            Dim picture As Image = Clipboard.GetImage()
+            Dim picture As Image = Global.PBPrint.Clipboard.GetImage()
             If picture Is Nothing Then Throw New InvalidOperationException("PasteSpecial method of Worksheet class failed")
             Using ms As New System.IO.MemoryStream
                 picture.Save(ms, Imaging.ImageFormat.Png)
@@ -149,3 +149,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Sub
     End Class
 End Namespace
+
+''' <summary>Shared by the Excel and Word stand-ins.</summary>
+Friend Module OfficeFile
+    ''' <summary>The file name after the last "\" or "/", as Office reads the paths the export
+    ''' forms build with "\".</summary>
+    Friend Function LeafName(ByVal path As String) As String
+        Return path.Substring(path.LastIndexOfAny("\/".ToCharArray) + 1)
+    End Function
+End Module

@@ -56,7 +56,7 @@ Namespace Global.Microsoft.Office.Interop.Word
 
         Public Function Open(ByVal fileName As String) As Document
             Using s As System.IO.Stream = System.IO.File.OpenRead(fileName)
-                app.Active = New Document(app, New XWPFDocument(s), System.IO.Path.GetFileName(fileName), fileName)
+                app.Active = New Document(app, New XWPFDocument(s), Global.PBPrint.OfficeFile.LeafName(fileName), fileName)
             End Using
             Return app.Active
         End Function
@@ -94,12 +94,12 @@ Namespace Global.Microsoft.Office.Interop.Word
 
         ''' <summary>Writes the document; a name without an extension gets ".doc".</summary>
         Public Sub SaveAs(ByVal fileName As String)
-            If System.IO.Path.GetExtension(fileName) = "" Then fileName &= ".doc"
+            If Not Global.PBPrint.OfficeFile.LeafName(fileName).Contains(".") Then fileName &= ".doc"
             Using s As System.IO.Stream = System.IO.File.Create(fileName)
                 Content.Write(s)
             End Using
             fullName = fileName
-            Name = System.IO.Path.GetFileName(fileName)
+            Name = Global.PBPrint.OfficeFile.LeafName(fileName)
         End Sub
     End Class
 
@@ -130,7 +130,7 @@ Namespace Global.Microsoft.Office.Interop.Word
 
         ''' <summary>Adds the clipboard picture, at its pixel size, as a new paragraph at the end.</summary>
         Public Sub Paste()
-            Dim picture As Image = Clipboard.GetImage()
+            Dim picture As Image = Global.PBPrint.Clipboard.GetImage()
             If picture Is Nothing Then Throw New InvalidOperationException("This method or property is not available because the Clipboard is empty or not valid.")
             Using ms As New System.IO.MemoryStream
                 picture.Save(ms, Imaging.ImageFormat.Png)
