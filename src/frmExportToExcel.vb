@@ -163,10 +163,10 @@ Public Class frmExportToExcel
             .InitialDirectory = strTheProjectPath
             .DefaultExt = ".xls"
             If .ShowDialog() = DialogResult.OK Then
-                ' InStrRev gives the 1-based position of the last backslash, e.g. 5 for
+                ' InStrRev gives the 1-based position of the last folder separator, e.g. 5 for
                 ' "C:\x\a.xls", so Substring(5) gives "a.xls" and the first 5 characters give
                 ' "C:\x\" with its trailing backslash.
-                i = InStrRev(.FileName, "\")
+                i = InStrRev(.FileName, IO.Path.DirectorySeparatorChar)
                 BookName = .FileName.Substring(i)
                 FilePath = CType(.FileName.ToCharArray(0, i), String)
                 ' Choosing the workbook already named in the box is ignored, and nothing is

@@ -110,9 +110,9 @@ Public Class frmExportToWord
 
             If .ShowDialog = Windows.Forms.DialogResult.OK Then
                 ' InStrRev is 1-based, so it gives the count of characters up to and including the
-                ' last backslash. For "C:\Docs\a.doc" it is 8, so Substring(8) gives "a.doc" and
+                ' last folder separator. For "C:\Docs\a.doc" it is 8, so Substring(8) gives "a.doc" and
                 ' the first 8 characters give "C:\Docs\".
-                ColonIndex = InStrRev(.FileName, "\")
+                ColonIndex = InStrRev(.FileName, IO.Path.DirectorySeparatorChar)
                 DocName = .FileName.Substring(ColonIndex)
                 FilePath = New String(.FileName.ToCharArray(0, ColonIndex))
 

@@ -8,6 +8,10 @@ Module Tests
     Private passed, failed As Integer
     Private Answer As DialogResult = DialogResult.OK
     Private ReadOnly Seen As New List(Of String)
+    ' The next dialog titled DriveTitle is handed to Drive instead of being answered.
+    Private Drive As Action(Of Form)
+    Private DriveTitle As String
+    Private ReadOnly Driven As New List(Of Form)
     Private cmm As New PBComm.cComm
     Private frm As frmPrintPreview
     Private folder As String
@@ -28,11 +32,47 @@ Module Tests
     ' Closes every open dialog with Answer and notes its text.
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
-            If f IsNot frm AndAlso f.Visible AndAlso f.Modal Then
+            If f IsNot frm AndAlso f.Visible AndAlso f.Modal AndAlso Not Driven.Contains(f) Then
                 Seen.Add(f.Text & ": " & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
-                f.DialogResult = Answer
+                If Drive IsNot Nothing AndAlso f.Text = DriveTitle Then
+                    Driven.Add(f)
+                    f.BeginInvoke(Drive, f)
+                    Drive = Nothing
+                Else
+                    f.DialogResult = Answer
+                End If
             End If
         Next
+    End Sub
+
+    Private Sub DriveNext(ByVal title As String, ByVal action As Action(Of Form))
+        DriveTitle = title
+        Drive = action
+    End Sub
+
+    Private Sub Pause(ByVal ms As Integer)
+        Dim until As Date = Now.AddMilliseconds(ms)
+        While Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
+    Private Function Find(Of T As Control)(ByVal parent As Control, ByVal text As String) As T
+        For Each c As Control In parent.Controls
+            If TypeOf c Is T AndAlso c.Text.Replace("&", "").Contains(text) Then Return CType(c, T)
+            Dim inner As T = Find(Of T)(c, text)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    ' Types a file name into Mono's file dialog and presses its OK button. The dialog makes
+    ' thumbnails of the pictures in the folder first, and closing it before then hangs.
+    Private Sub PickFile(ByVal dialog As Form, ByVal file As String)
+        Pause(3000)
+        dialog.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
+        CType(dialog.AcceptButton, Button).PerformClick()
     End Sub
 
     Private Sub OpenSample()
@@ -56,8 +96,11 @@ Module Tests
         Dim t As New Timer With {.Interval = 200, .Enabled = True}
         AddHandler t.Tick, AddressOf AnswerDialogs
         Dim tests As New List(Of Action) From {AddressOf StartAndPaging, AddressOf NotesAndToggles,
-            AddressOf PdfAndBitmap, AddressOf ClipboardAndAutoCAD, AddressOf ExitWritesPrintClosed}
+            AddressOf PdfAndBitmap, AddressOf ClipboardAndAutoCAD, AddressOf ExitWritesPrintClosed,
+            AddressOf Printing, AddressOf ExportToExcel, AddressOf ExportToWord}
         For Each test As Action In tests
+            Driven.Clear()
+            Seen.Clear()
             Try
                 OpenSample()
                 test()
@@ -108,16 +151,110 @@ Module Tests
         CType(Field("mnuBitmap"), ToolStripMenuItem).PerformClick()
         Check("cancelled bitmap save writes nothing", Directory.GetFiles(folder, "*.bmp").Length = 0)
         Answer = DialogResult.OK
+        CType(Field("mnuBitmap"), ToolStripMenuItem).PerformClick()
+        Check("bitmap save writes <folder>/<type>.bmp", File.Exists(Path.Combine(folder, "C300.bmp")) AndAlso New Bitmap(Path.Combine(folder, "C300.bmp")).Width = PanelTypeDocument(2).Width)
     End Sub
 
     Sub ClipboardAndAutoCAD()
+        CType(Field("Last"), ToolStripButton).PerformClick()
+        CType(Field("mnuCopy"), ToolStripMenuItem).PerformClick()
+        Check("copy puts the page picture on the clipboard", PBPrint.Clipboard.GetImage() Is PanelTypeDocument(2))
+        CType(Field("First"), ToolStripButton).PerformClick()
         mMain.PasteToAutoCAD(frm)
-        Check("paste to AutoCAD hides the form and waits", Not frm.Visible AndAlso frm.PasteToAutoCAD)
+        Check("paste to AutoCAD copies the page, hides the form and waits", PBPrint.Clipboard.GetImage() Is PanelTypeDocument(0) AndAlso Not frm.Visible AndAlso frm.PasteToAutoCAD)
     End Sub
 
     Sub ExitWritesPrintClosed()
         cmm.INI_Write("Print", "PrintClosed", "False", strINIPath)
         frm.Close()
         Check("exit writes PrintClosed", cmm.INI_Read("Print", "PrintClosed", strINIPath, "") = "True")
+    End Sub
+
+    Sub Printing()
+        Dim doc As Drawing.Printing.PrintDocument = CType(Field("myPrintDocument"), Drawing.Printing.PrintDocument)
+        Dim pages As Integer
+        AddHandler doc.PrintPage, Sub() pages += 1
+        DriveNext("Print Preview", Sub(f)
+                                       Pause(2000)
+                                       f.Close()
+                                   End Sub)
+        CType(Field("mnuPrintPreview"), ToolStripMenuItem).PerformClick()
+        Check("print preview draws a page per type", pages = TypeIndex AndAlso Seen.Any(Function(s) s.StartsWith("Centered")))
+        Dim pdfs As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
+        Dim before As Integer = If(Directory.Exists(pdfs), Directory.GetFiles(pdfs).Length, 0)
+        pages = 0
+        CType(Field("mnuPrint"), ToolStripMenuItem).PerformClick()
+        Dim until As Date = Now.AddSeconds(20)
+        While Now < until AndAlso Not (Directory.Exists(pdfs) AndAlso Directory.GetFiles(pdfs).Length > before)
+            Pause(200)
+        End While
+        Check("print sends the pages to the printer", pages = TypeIndex AndAlso Directory.GetFiles(pdfs).Length > before)
+        pages = 0
+        CType(Field("mnuPrintSetup"), ToolStripMenuItem).PerformClick()
+        Check("printer setup prints on OK", pages = TypeIndex)
+        DriveNext("Page Setup", Sub(f)
+                                    Find(Of RadioButton)(f, "Landscape").Checked = True
+                                    CType(f.AcceptButton, Button).PerformClick()
+                                End Sub)
+        CType(Field("mnuPageSetup"), ToolStripMenuItem).PerformClick()
+        Check("page setup keeps the chosen orientation", doc.DefaultPageSettings.Landscape)
+    End Sub
+
+    Sub ExportToExcel()
+        DriveNext("Exporting to Excel", Sub(f)
+                                            Dim x As frmExportToExcel = CType(f, frmExportToExcel)
+                                            x.lstPanelTypes.ClearSelected()
+                                            x.bntOk.PerformClick()
+                                            x.lstPanelTypes.SetSelected(0, True)
+                                            x.lstPanelTypes.SetItemChecked(2, True)
+                                            x.cmbSize.Text = "50%"
+                                            x.bntOk.PerformClick()
+                                            x.bntSave.PerformClick()
+                                            DriveNext("Browse for Excel file...", Sub(d) PickFile(d, Path.Combine(folder, "Book1.xls")))
+                                            x.bntExist.PerformClick()
+                                            x.bntOk.PerformClick()
+                                            x.bntSave.PerformClick()
+                                            x.Close()
+                                        End Sub)
+        CType(Field("mnuExcel"), ToolStripMenuItem).PerformClick()
+        Check("Excel export without a selected type says so", Seen.Any(Function(s) s.Contains("No panel type was selected.")))
+        Dim book As String = Path.Combine(folder, "Book1.xls")
+        Dim pictures As IList(Of NPOI.HSSF.UserModel.HSSFPictureData) = Nothing
+        If File.Exists(book) Then
+            Using s As Stream = File.OpenRead(book)
+                pictures = New NPOI.HSSF.UserModel.HSSFWorkbook(s).GetAllPictures()
+            End Using
+        End If
+        Check("Excel export pastes the checked types at the size chosen, into a new and then the saved workbook",
+              pictures IsNot Nothing AndAlso pictures.Count = 4 AndAlso Image.FromStream(New MemoryStream(pictures(0).Data)).Width = PanelTypeDocument(0).Width \ 2)
+    End Sub
+
+    Sub ExportToWord()
+        DriveNext("Exporting to Word", Sub(f)
+                                           Dim w As frmExportToWord = CType(f, frmExportToWord)
+                                           w.lstPanelTypes.SetItemChecked(2, True)
+                                           w.cmbSize.Text = "50%"
+                                           w.bntOk.PerformClick()
+                                           w.bntSave.PerformClick()
+                                           DriveNext("Browse for Existing Document", Sub(d) PickFile(d, Path.Combine(folder, "Document1.doc")))
+                                           w.bntExist.PerformClick()
+                                           w.bntOk.PerformClick()
+                                           w.bntSave.PerformClick()
+                                           w.Close()
+                                       End Sub)
+        CType(Field("mnuWord"), ToolStripMenuItem).PerformClick()
+        Dim file As String = Path.Combine(folder, "Document1.doc")
+        Dim sizes As New List(Of Integer)
+        If IO.File.Exists(file) Then
+            Using s As Stream = IO.File.OpenRead(file)
+                For Each p As NPOI.XWPF.UserModel.XWPFParagraph In New NPOI.XWPF.UserModel.XWPFDocument(s).Paragraphs
+                    For Each r As NPOI.XWPF.UserModel.XWPFRun In p.Runs
+                        sizes.AddRange(r.GetEmbeddedPictures.Select(Function(e) Image.FromStream(New MemoryStream(e.GetPictureData.Data)).Width))
+                    Next
+                Next
+            End Using
+        End If
+        Check("Word export pastes the checked types at the size chosen, into a new and then the saved document",
+              sizes.Count = 4 AndAlso sizes(0) = PanelTypeDocument(0).Width \ 2)
     End Sub
 End Module
