@@ -33,7 +33,9 @@ Module Tests
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
             If f IsNot frm AndAlso f.Visible AndAlso f.Modal AndAlso Not Driven.Contains(f) Then
-                Seen.Add(f.Text & ": " & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
+                ' Mono's message box draws its text, held in msgbox_text.
+                Dim message As FieldInfo = f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                Seen.Add(f.Text & ": " & If(message Is Nothing, "", message.GetValue(f) & " ") & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
                 If Drive IsNot Nothing AndAlso f.Text = DriveTitle Then
                     Driven.Add(f)
                     f.BeginInvoke(Drive, f)
@@ -170,28 +172,33 @@ Module Tests
         Check("exit writes PrintClosed", cmm.INI_Read("Print", "PrintClosed", strINIPath, "") = "True")
     End Sub
 
+    ' Print comes before Print preview: Mono's preview leaves its preview controller on the
+    ' document, and a later Print then draws the pages without sending them to the printer.
     Sub Printing()
         Dim doc As Drawing.Printing.PrintDocument = CType(Field("myPrintDocument"), Drawing.Printing.PrintDocument)
         Dim pages As Integer
         AddHandler doc.PrintPage, Sub() pages += 1
+        Dim pdfs As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
+        Dim printed As Func(Of Boolean) = Function()
+                                              Dim count As Integer = If(Directory.Exists(pdfs), Directory.GetFiles(pdfs).Length, 0)
+                                              Dim until As Date = Now.AddSeconds(20)
+                                              While Now < until AndAlso Not (Directory.Exists(pdfs) AndAlso Directory.GetFiles(pdfs).Length > count)
+                                                  Pause(200)
+                                              End While
+                                              Return Directory.Exists(pdfs) AndAlso Directory.GetFiles(pdfs).Length > count
+                                          End Function
+        CType(Field("mnuPrint"), ToolStripMenuItem).PerformClick()
+        Check("print sends a page per type to the printer", pages = TypeIndex AndAlso Seen.Any(Function(s) s.StartsWith("Centered")) AndAlso printed())
+        pages = 0
+        CType(Field("mnuPrintSetup"), ToolStripMenuItem).PerformClick()
+        Check("printer setup prints on OK", pages = TypeIndex AndAlso printed())
+        pages = 0
         DriveNext("Print Preview", Sub(f)
                                        Pause(2000)
                                        f.Close()
                                    End Sub)
         CType(Field("mnuPrintPreview"), ToolStripMenuItem).PerformClick()
-        Check("print preview draws a page per type", pages = TypeIndex AndAlso Seen.Any(Function(s) s.StartsWith("Centered")))
-        Dim pdfs As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
-        Dim before As Integer = If(Directory.Exists(pdfs), Directory.GetFiles(pdfs).Length, 0)
-        pages = 0
-        CType(Field("mnuPrint"), ToolStripMenuItem).PerformClick()
-        Dim until As Date = Now.AddSeconds(20)
-        While Now < until AndAlso Not (Directory.Exists(pdfs) AndAlso Directory.GetFiles(pdfs).Length > before)
-            Pause(200)
-        End While
-        Check("print sends the pages to the printer", pages = TypeIndex AndAlso Directory.GetFiles(pdfs).Length > before)
-        pages = 0
-        CType(Field("mnuPrintSetup"), ToolStripMenuItem).PerformClick()
-        Check("printer setup prints on OK", pages = TypeIndex)
+        Check("print preview draws a page per type", pages = TypeIndex)
         DriveNext("Page Setup", Sub(f)
                                     Find(Of RadioButton)(f, "Landscape").Checked = True
                                     CType(f.AcceptButton, Button).PerformClick()
