@@ -164,6 +164,12 @@ Module Tests
         CType(Field("First"), ToolStripButton).PerformClick()
         mMain.PasteToAutoCAD(frm)
         Check("paste to AutoCAD copies the page, hides the form and waits", PBPrint.Clipboard.GetImage() Is PanelTypeDocument(0) AndAlso Not frm.Visible AndAlso frm.PasteToAutoCAD)
+        Pause(500)
+        Check("without the right mouse button the form stays hidden", Not frm.Visible)
+        Process.Start("xdotool", "mousedown 3").WaitForExit()
+        Pause(500)
+        Process.Start("xdotool", "mouseup 3").WaitForExit()
+        Check("the right mouse button shows the form again", frm.Visible AndAlso Not frm.PasteToAutoCAD)
     End Sub
 
     Sub ExitWritesPrintClosed()
