@@ -201,6 +201,8 @@ Public Class frmPrintPreview
         If Not SetupThePrinting() Then Exit Sub
 
         Dim MyDialog As New PrintPreviewDialog
+        ' Mono's preview leaves its PreviewPrintController on the document; it is put back after.
+        Dim controller As Printing.PrintController = myPrintDocument.PrintController
 
         With MyDialog
             .Document = myPrintDocument
@@ -215,6 +217,7 @@ Public Class frmPrintPreview
             .Text = "Print Preview"
             .ShowDialog()
         End With
+        myPrintDocument.PrintController = controller
 
 
     End Sub

@@ -178,8 +178,7 @@ Module Tests
         Check("exit writes PrintClosed", cmm.INI_Read("Print", "PrintClosed", strINIPath, "") = "True")
     End Sub
 
-    ' Print comes before Print preview: Mono's preview leaves its preview controller on the
-    ' document, and a later Print then draws the pages without sending them to the printer.
+    ' Print preview comes first, so Print and Printer setup show that it gives the document back.
     Sub Printing()
         Dim doc As Drawing.Printing.PrintDocument = CType(Field("myPrintDocument"), Drawing.Printing.PrintDocument)
         Dim pages As Integer
@@ -193,18 +192,18 @@ Module Tests
                                               End While
                                               Return Directory.Exists(pdfs) AndAlso Directory.GetFiles(pdfs).Length > count
                                           End Function
-        CType(Field("mnuPrint"), ToolStripMenuItem).PerformClick()
-        Check("print sends a page per type to the printer", pages = TypeIndex AndAlso Seen.Any(Function(s) s.StartsWith("Centered")) AndAlso printed())
-        pages = 0
-        CType(Field("mnuPrintSetup"), ToolStripMenuItem).PerformClick()
-        Check("printer setup prints on OK", pages = TypeIndex AndAlso printed())
-        pages = 0
         DriveNext("Print Preview", Sub(f)
                                        Pause(2000)
                                        f.Close()
                                    End Sub)
         CType(Field("mnuPrintPreview"), ToolStripMenuItem).PerformClick()
         Check("print preview draws a page per type", pages = TypeIndex)
+        pages = 0
+        CType(Field("mnuPrint"), ToolStripMenuItem).PerformClick()
+        Check("print sends a page per type to the printer", pages = TypeIndex AndAlso Seen.Any(Function(s) s.StartsWith("Centered")) AndAlso printed())
+        pages = 0
+        CType(Field("mnuPrintSetup"), ToolStripMenuItem).PerformClick()
+        Check("printer setup prints on OK", pages = TypeIndex AndAlso printed())
         DriveNext("Page Setup", Sub(f)
                                     Find(Of RadioButton)(f, "Landscape").Checked = True
                                     CType(f.AcceptButton, Button).PerformClick()
