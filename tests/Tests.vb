@@ -15,6 +15,8 @@ Module Tests
     Private cmm As New PBComm.cComm
     Private frm As frmPrintPreview
     Private folder As String
+    Private started As Date = Now
+    Private running As String
 
     Private Sub Check(ByVal name As String, ByVal ok As Boolean)
         If ok Then passed += 1 Else failed += 1
@@ -33,6 +35,9 @@ Module Tests
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
             If f IsNot frm AndAlso f.Visible AndAlso f.Modal AndAlso Not Driven.Contains(f) Then
+                ' An export form shows a status window while its Load sets up Excel or Word and
+                ' lets messages run; it is driven only once that Load has ended.
+                If Drive IsNot Nothing AndAlso f.Text = DriveTitle AndAlso Application.OpenForms.OfType(Of frmStatus).Any Then Continue For
                 ' Mono's message box draws its text, held in msgbox_text.
                 Dim message As FieldInfo = f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                 Seen.Add(f.Text & ": " & If(message Is Nothing, "", message.GetValue(f) & " ") & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
@@ -100,7 +105,19 @@ Module Tests
         Dim tests As New List(Of Action) From {AddressOf StartAndPaging, AddressOf NotesAndToggles,
             AddressOf PdfAndBitmap, AddressOf ClipboardAndAutoCAD, AddressOf ExitWritesPrintClosed,
             AddressOf Printing, AddressOf ExportToExcel, AddressOf ExportToWord}
+        ' A test that still runs after two minutes is stuck in a dialog: it fails, and the run ends.
+        Dim watch As New Threading.Thread(Sub()
+                                              While Now < started.AddSeconds(120)
+                                                  Threading.Thread.Sleep(5000)
+                                              End While
+                                              Check(running & " ended within two minutes; dialogs seen: " & String.Join(" | ", Seen), False)
+                                              Console.WriteLine(passed & " passed, " & failed & " failed")
+                                              Environment.Exit(1)
+                                          End Sub) With {.IsBackground = True}
+        watch.Start()
         For Each test As Action In tests
+            started = Now
+            running = test.Method.Name
             Driven.Clear()
             Seen.Clear()
             Try
