@@ -49,6 +49,16 @@ Public Class cPrintPreview
         CurrentY = bounds.Top
     End Sub
 
+    ''' <summary>Draws text at x, y, within size when one is given. Mono's printer Graphics takes
+    ''' DrawString's own coordinates in points, not in the page unit, but its transform in the page
+    ''' unit, so the transform moves the text there.</summary>
+    Private Sub DrawText(ByVal g As Graphics, ByVal text As String, ByVal x As Single, ByVal y As Single, Optional ByVal size As SizeF = Nothing)
+        Dim state As Drawing2D.GraphicsState = g.Save()
+        g.TranslateTransform(x, y)
+        If size.IsEmpty Then g.DrawString(text, textFont, Brushes.Black, 0, 0) Else g.DrawString(text, textFont, Brushes.Black, New RectangleF(PointF.Empty, size))
+        g.Restore(state)
+    End Sub
+
     Private Function LeftFor(ByVal width As Single) As Single
         Return If(centered, bounds.Left + Math.Max(0, bounds.Width - width) / 2, bounds.Left)
     End Function
@@ -56,7 +66,7 @@ Public Class cPrintPreview
     Public Sub DrawPageNumber(ByVal g As Graphics)
         If Not pageNumbers Then Exit Sub
         Dim text As String = "Page " & sheet
-        g.DrawString(text, textFont, Brushes.Black, bounds.Left + (bounds.Width - g.MeasureString(text, textFont).Width) / 2, bounds.Bottom - lineHeight)
+        DrawText(g, text, bounds.Left + (bounds.Width - g.MeasureString(text, textFont).Width) / 2, bounds.Bottom - lineHeight)
     End Sub
 
     Private Sub DrawPicture(ByVal g As Graphics, ByVal picture As Image, ByVal maxHeight As Single, ByRef x As Single, ByRef scale As Single)
@@ -80,7 +90,7 @@ Public Class cPrintPreview
     End Sub
 
     Private Sub DrawLine(ByVal g As Graphics, ByVal text As String)
-        g.DrawString(text, textFont, Brushes.Black, LeftFor(g.MeasureString(text, textFont).Width), CurrentY)
+        DrawText(g, text, LeftFor(g.MeasureString(text, textFont).Width), CurrentY)
         CurrentY += lineHeight
     End Sub
 
@@ -93,8 +103,8 @@ Public Class cPrintPreview
         If showColorLegend AndAlso ShowColorLabel Then
             ' On screen the picture sits 71 pixels into its panel, the labels at 40 and 370.
             For k As Integer = 0 To ColorLabelIndex
-                If OutsideColorTextLabel(i, 0, k) <> "" Then g.DrawString(OutsideColorTextLabel(i, 0, k), textFont, Brushes.Black, x + (40 - 71) * scale, top + OutsideColorTextTop(i, 0, k) * scale)
-                If InsideColorTextLabel(i, 1, k) <> "" Then g.DrawString(InsideColorTextLabel(i, 1, k), textFont, Brushes.Black, x + (370 - 71) * scale, top + InsideColorTextTop(i, 1, k) * scale)
+                If OutsideColorTextLabel(i, 0, k) <> "" Then DrawText(g, OutsideColorTextLabel(i, 0, k), x + (40 - 71) * scale, top + OutsideColorTextTop(i, 0, k) * scale)
+                If InsideColorTextLabel(i, 1, k) <> "" Then DrawText(g, InsideColorTextLabel(i, 1, k), x + (370 - 71) * scale, top + InsideColorTextTop(i, 1, k) * scale)
             Next
         End If
         If showTypeNumber Then DrawLine(g, "Type " & (i + 1) & " of " & TypeIndex)
@@ -156,7 +166,7 @@ Public Class cPrintPreview
         For k As Integer = 0 To cols.Count - 1
             Dim cell As New RectangleF(x, CurrentY, OptionGridColWidth(i, cols(k)), h)
             g.DrawRectangle(Pens.Black, cell.X, cell.Y, cell.Width, cell.Height)
-            g.DrawString(cells(k), textFont, Brushes.Black, cell)
+            DrawText(g, cells(k), cell.X, cell.Y, cell.Size)
             x += cell.Width
         Next
         CurrentY += h

@@ -708,7 +708,7 @@ Public Class frmPrintPreview
 
             ' Outside labels read slice ft=0 of their arrays and inside labels read slice ft=1. An
             ' empty text hides a label; otherwise the label takes its text and top from the arrays
-            ' for this type.
+            ' for this type, and shows it again when labels are on.
             For ft As Integer = 0 To 1  'Front and back
                 If ft = 0 Then
                     For i = 0 To ColorLabelIndex
@@ -716,6 +716,7 @@ Public Class frmPrintPreview
                             ColorText_Out(i).Visible = False
                         Else
                             ColorText_Out(i).Text = OutsideColorTextLabel(tag, ft, i)
+                            ColorText_Out(i).Visible = ShowColorLabel
                             ColorText_Out(i).Top = OutsideColorTextTop(tag, ft, i)
                         End If
                     Next
@@ -727,6 +728,7 @@ Public Class frmPrintPreview
                             ColorText_In(i).Visible = False
                         Else
                             ColorText_In(i).Text = InsideColorTextLabel(tag, ft, i)
+                            ColorText_In(i).Visible = ShowColorLabel
                             ColorText_In(i).Top = InsideColorTextTop(tag, ft, i)
                         End If
                     Next

@@ -65,7 +65,8 @@ Module mMain
             Dim pty As String = files(i)
             PanelTypeName(i) = System.IO.Path.GetFileNameWithoutExtension(pty)
             PanelTypeDescription(i) = cmm.INI_Read("Panel Type", "Description", pty, "")
-            PanelTypeDocument(i) = New Bitmap(System.IO.Path.Combine(strTheProjectPath, cmm.INI_Read("Panel Type", "Picture", pty, PanelTypeName(i) & ".bmp")))
+            ' Mono's PictureBox draws no bitmap read straight from a .bmp file, but draws a copy of it.
+            PanelTypeDocument(i) = New Bitmap(New Bitmap(System.IO.Path.Combine(strTheProjectPath, cmm.INI_Read("Panel Type", "Picture", pty, PanelTypeName(i) & ".bmp"))))
             PanelTypeDocument_tmp(i) = PanelTypeDocument(i)
             For k As Integer = 0 To 2
                 Notes(i, k) = cmm.INI_Read("Notes", "Notes_" & k, pty, "")

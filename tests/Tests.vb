@@ -137,6 +137,11 @@ Module Tests
         Check("start refuses a folder without .pty", Not mMain.OpenProject(Path.GetTempPath()))
         mMain.OpenProject(folder)
         Check("first page shows type 1 of 3", Page() = "1" AndAlso CType(Field("lblTypeDesc"), Label).Text.Contains("Straight"))
+        ' Read off the screen: the middle of the picture is not the PictureBox's BackColor.
+        Dim pic As PictureBox = CType(Field("picPanelTypePreview"), PictureBox), shot As New Bitmap(1, 1)
+        pic.Refresh()
+        Graphics.FromImage(shot).CopyFromScreen(pic.PointToScreen(New Point(pic.Width \ 2, pic.Height \ 2)), Point.Empty, shot.Size)
+        Check("page view shows the picture and its colour labels", shot.GetPixel(0, 0).ToArgb <> pic.BackColor.ToArgb AndAlso ColorText_Out(0).Visible AndAlso ColorText_Out(0).Text = "Navy")
         CType(Field("NextPage"), ToolStripButton).PerformClick()
         Check("next page", Page() = "2")
         CType(Field("Last"), ToolStripButton).PerformClick()
@@ -218,6 +223,15 @@ Module Tests
         pages = 0
         CType(Field("mnuPrint"), ToolStripMenuItem).PerformClick()
         Check("print sends a page per type to the printer", pages = TypeIndex AndAlso Seen.Any(Function(s) s.StartsWith("Centered")) AndAlso printed())
+        Dim newest As String = Directory.GetFiles(pdfs).OrderBy(Function(f) File.GetLastWriteTime(f)).Last
+        Dim text As String = ""
+        For tries As Integer = 1 To 20
+            Dim pdftotext As Process = Process.Start(New ProcessStartInfo("pdftotext", """" & newest & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            text = pdftotext.StandardOutput.ReadToEnd
+            If text.Contains("Page 3") Then Exit For
+            Pause(500)
+        Next
+        Check("printed sheets hold the grid cells and the page number", text.Contains("PN-100") AndAlso text.Contains("Page 1"))
         pages = 0
         CType(Field("mnuPrintSetup"), ToolStripMenuItem).PerformClick()
         Check("printer setup prints on OK", pages = TypeIndex AndAlso printed())
