@@ -29,13 +29,14 @@ Public Class frmExportToExcel
         xlAPP = GetObject(, "Excel.Application")
         If Not xlAPP Is Nothing Then
             frm.Show("Linking to Microsoft Excel...")
+            XlBOok = xlAPP.ActiveWorkbook
             ' Lets the status form paint before the thread sleeps.
             Application.DoEvents()
             Threading.Thread.Sleep(300)
         Else
             xlAPP = CreateObject("Excel.Application")
-            ' Only error numbers above 429 close the dialog. Lower numbers are cleared below.
-            If Err.Number > 429 Then
+            ' No Excel object closes the dialog. Err may still hold the failed GetObject's number.
+            If xlAPP Is Nothing Then
                 Err.Clear()
                 xlAPP = Nothing
                 MsgBox("Microsoft Excel is not installed in you'r computer.", _
@@ -142,7 +143,6 @@ Public Class frmExportToExcel
                 ' "\". For "C:\a\b.xls", i is 5, Pname is "b.xls" and FilePath is "C:\a\".
                 i = InStrRev(.FileName, "\")
                 Pname = .FileName.Substring(i)
-                FilePath = New String(.FileName.ToCharArray(0, i))
                 ' Choosing the book that is already current returns False, so it is not reopened.
                 If Pname = txtBook.Text Then Return False
 
@@ -159,6 +159,7 @@ Public Class frmExportToExcel
                     ' Setting the text raises TextChanged, which sets BookName. OpenExcelWorkbook
                     ' relies on this to build its path.
                     txtBook.Text = Pname
+                    FilePath = New String(.FileName.ToCharArray(0, i))
                     stm.Close()
                 End If
                 Return True
@@ -182,7 +183,6 @@ Public Class frmExportToExcel
                 XlBOok = .Workbooks.Open(FilePath & BookName)
                 .Visible = True
             Catch exp As Exception
-                .Quit()
                 MsgBox("'" & BookName & "' could not be found." & Chr(13) & _
                        "Check the spelling of the file name, and verify that the file " & _
                        "location is correct.", MsgBoxStyle.Exclamation, "Export to Excel")
@@ -190,7 +190,7 @@ Public Class frmExportToExcel
                 ExcelError = True
                 ' Restoring the text also restores BookName through TextChanged.
                 txtBook.Text = PreBookName
-                XlBOok.Close() : XlBOok = Nothing
+                XlBOok = Nothing
                 Exit Sub
             End Try
         End With
@@ -204,6 +204,7 @@ Public Class frmExportToExcel
             Me.Cursor = Cursors.WaitCursor
 
             ' Check if any items in panel type list were selected if not you cannot save
+            selectedItem = 0
             With Me.lstPanelTypes
                 For i = 0 To .Items.Count - 1
                     If .GetSelected(i) Then
@@ -236,10 +237,12 @@ Public Class frmExportToExcel
 
         PanelTypesNum = lstPanelTypes.Items.Count - 1
         ' Drops the last character, which cmbSize_LostFocus ensures is a "%", then scales to a
-        ' fraction, so "75%" becomes "75" and then 0.75.
-        Dim resizedPercent As String = New String(cmbSize.Text.ToCharArray(0, Len(cmbSize.Text) - 1))
-        resizedPercent = resizedPercent / 100
+        ' fraction, so "75%" becomes "75" and then 0.75. An empty box, or one that holds no
+        ' number, ends the export through the Catch below.
+        Dim resizedPercent As String
         Try
+            resizedPercent = New String(cmbSize.Text.ToCharArray(0, Len(cmbSize.Text) - 1))
+            resizedPercent = resizedPercent / 100
             ' Re-reads the active workbook and sheet, so the export goes wherever the user is
             ' working in Excel, not to the book named in txtBook.
             XlBOok = xlAPP.ActiveWorkbook
@@ -301,9 +304,10 @@ Public Class frmExportToExcel
             Me.Cursor = Cursors.WaitCursor
             Try
                 Dim FullFileName As String = FilePath & BookName
-                ' Turning alerts off keeps SaveAs from prompting when the file exists.
+                ' Turning alerts off keeps SaveAs from prompting when the file exists; they are
+                ' turned back on after the save.
                 xlAPP.DisplayAlerts = False
-                If System.IO.File.Exists(FullFileName + ".xls") Then
+                If System.IO.File.Exists(FullFileName) OrElse System.IO.File.Exists(FullFileName + ".xls") Then
                     ' TopMost is lowered during Save so any Excel window it raises is not hidden
                     ' behind this form.
                     Me.TopMost = False
@@ -317,6 +321,7 @@ Public Class frmExportToExcel
             Catch exp As Exception
                 MsgBox(exp.Message, MsgBoxStyle.Information, "Export to Excel - Error")
             End Try
+            xlAPP.DisplayAlerts = True
         End If
         Me.Cursor = Cursors.Default
     End Sub

@@ -16,7 +16,7 @@ Public Class frmExportToExcel
     ''' </summary>
     Private FilePath As String
     ''' <summary>
-    ''' Running count of highlighted list rows, added to on each Export click.
+    ''' Count of highlighted list rows, taken anew on each Export click.
     ''' </summary>
     Private selectedItem As Integer
     Dim cmm As New cComm
@@ -44,13 +44,14 @@ Public Class frmExportToExcel
         xlAPP = GetObject(, "Excel.Application")
         If Not xlAPP Is Nothing Then
             frm2Enabled.Show("Linking to Microsoft Excel...")
+            XlBOok = xlAPP.ActiveWorkbook
             Application.DoEvents()
             Threading.Thread.Sleep(300)
         Else
             xlAPP = CreateObject("Excel.Application")
-            ' An error number above 429 after CreateObject is taken to mean Excel cannot be
-            ' started, and the dialog closes.
-            If Err.Number > 429 Then
+            ' No Excel object after CreateObject means Excel cannot be started (error 429), and
+            ' the dialog closes. Err may still hold the failed GetObject's number.
+            If xlAPP Is Nothing Then
                 Err.Clear()
                 xlAPP = Nothing
                 MsgBox("Microsoft Excel is not installed in you'r computer.", MsgBoxStyle.Information, "Export to Excel")
@@ -168,7 +169,6 @@ Public Class frmExportToExcel
                 ' "C:\x\" with its trailing backslash.
                 i = InStrRev(.FileName, IO.Path.DirectorySeparatorChar)
                 BookName = .FileName.Substring(i)
-                FilePath = CType(.FileName.ToCharArray(0, i), String)
                 ' Choosing the workbook already named in the box is ignored, and nothing is
                 ' reopened.
                 If BookName = txtBook.Text Then
@@ -188,6 +188,7 @@ Public Class frmExportToExcel
                     ' Setting the text box fires TextChanged, which stores the name in BookName
                     ' for OpenExcelWorkbook.
                     txtBook.Text = BookName
+                    FilePath = CType(.FileName.ToCharArray(0, i), String)
                     fs.Close()
                 End If
                 Return True
@@ -215,9 +216,8 @@ Public Class frmExportToExcel
                 .Visible = True
 
             Catch ex
-                ' On failure Excel is quit and the text box falls back to the previous workbook
-                ' name.
-                .Quit()
+                ' On failure Excel and its open workbooks are left as they were, and the text box
+                ' falls back to the previous workbook name.
                 MsgBox("'" & BookName & "' could not be found." & Chr(13) & _
                         "Check the spelling of the file name, and verify that the file location is correct.", _
                         MsgBoxStyle.Exclamation, "Export to Excel")
@@ -225,7 +225,6 @@ Public Class frmExportToExcel
                 Err.Clear()
                 ExcelError = True
                 txtBook.Text = PreBookName
-                XlBOok.Close()
                 XlBOok = Nothing
             End Try
         End With
@@ -239,6 +238,7 @@ Public Class frmExportToExcel
         End If
         Dim i As Integer
         Me.Cursor = Cursors.WaitCursor
+        selectedItem = 0
         For x As Integer = 0 To lstPanelTypes.Items.Count - 1
             If lstPanelTypes.GetSelected(x) Then
                 selectedItem += 1
@@ -267,11 +267,13 @@ Public Class frmExportToExcel
         Dim SheetPosition As Integer = lstPanelTypes.Items.Count - 1
         Dim PanelCount As Integer
         ' Drops the last character (the "%" added by cmbSize_LostFocus) and divides by 100, e.g.
-        ' "75%" gives 0.75 as the scale passed to ResizedBitmap.
-        Dim sizep As String = New String(cmbSize.Text.ToCharArray(0, Len(cmbSize.Text) - 1))
-        sizep = sizep / 100
+        ' "75%" gives 0.75 as the scale passed to ResizedBitmap. An empty box, or one that holds
+        ' no number, ends the export through the Catch below.
+        Dim sizep As String
 
         Try
+            sizep = New String(cmbSize.Text.ToCharArray(0, Len(cmbSize.Text) - 1))
+            sizep = sizep / 100
             ' The target is whatever workbook and sheet are active in Excel right now, not
             ' necessarily the one named in the text box.
             XlBOok = xlAPP.ActiveWorkbook
@@ -339,9 +341,9 @@ Public Class frmExportToExcel
             Dim full_name As String = FilePath & BookName
             Try
                 ' Stops Excel from showing prompts, such as an overwrite question, during the
-                ' save.
+                ' save only; they are turned back on after it.
                 xlAPP.DisplayAlerts = False
-                If System.IO.File.Exists(full_name & ".xls") Then
+                If System.IO.File.Exists(full_name) OrElse System.IO.File.Exists(full_name & ".xls") Then
                     ' The dialog is TopMost, so it is lowered while Excel saves and then raised
                     ' again.
                     TopMost = False
@@ -349,14 +351,15 @@ Public Class frmExportToExcel
                     Application.DoEvents()
                     TopMost = True
                 Else
-                    ' When no matching .xls file exists in FilePath, SaveAs writes a new file
-                    ' under that path.
+                    ' When no such file, with or without ".xls", exists in FilePath, SaveAs writes a
+                    ' new file under that path.
                     xlAPP.ActiveWorkbook.SaveAs(full_name)
                 End If
                 bntOk.Focus()
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Information, "Export to Excel - Error")
             End Try
+            xlAPP.DisplayAlerts = True
         End If
         Me.Cursor = Cursors.Default
     End Sub

@@ -31,11 +31,13 @@ Public Class frmExportToWord
         wdApp = GetObject(, "Word.Application")
         If Not wdApp Is Nothing Then
             MyStatus.Show("Linking to Microsoft Word...")
+            wdDoc = wdApp.ActiveDocument
             Application.DoEvents()
             Threading.Thread.Sleep(300)
         Else    ' If Microsoft Word(R) is not running, open it.
             wdApp = CType(CreateObject("Word.Application", ""), Microsoft.Office.Interop.Word.Application)
-            If Err.Number > 429 Then
+            ' No Word object ends the load. Err may still hold the failed GetObject's number.
+            If wdApp Is Nothing Then
                 Err.Clear()
                 wdApp = Nothing
                 MsgBox(Err.Description, vbInformation, "Export to Word")
@@ -51,7 +53,7 @@ Public Class frmExportToWord
         End If
         MyStatus.Close()
         wdApp.Visible = True
-        wdDoc.Active
+        wdDoc.Activate()
         If Not wdApp.WindowState = Microsoft.Office.Interop.Word.WdWindowState.wdWindowStateMaximize Then
             wdApp.WindowState = Microsoft.Office.Interop.Word.WdWindowState.wdWindowStateMaximize
         End If
@@ -69,6 +71,7 @@ Public Class frmExportToWord
             bntOk.Focus()
             Application.DoEvents()
         End If
+        Me.Cursor = Cursors.Default
     End Sub
 
     Private Sub bntExist_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bntExist.Click
@@ -99,7 +102,6 @@ Public Class frmExportToWord
                 ' the path is "C:\a\", including the trailing backslash.
                 num = InStrRev(.FileName, "\") ' Get the file path and file name components from the object. 
                 strFileName = .FileName.Substring(num)
-                FilePath = .FileName.ToCharArray(0, num)
 
                 ' Picking the document already shown is treated as no change, so it is not opened
                 ' again.
@@ -120,6 +122,7 @@ Public Class frmExportToWord
                 If Not (stream Is Nothing) Then
                     'The Open method returns a System.IO.Stream.
                     txtDoc.Text = strFileName
+                    FilePath = .FileName.ToCharArray(0, num)
                     stream.Close()
                 End If
                 Return True
@@ -152,8 +155,7 @@ Public Class frmExportToWord
                     End If
                 End With
             Catch e4 As Exception
-                ' A failed open quits the whole Word instance, not only the failed document.
-                .Quit()
+                ' A failed open leaves Word and its open documents as they were.
                 MsgBox("'" & DocName & "' could not be found." & Chr(13) & "Check the spelling of the file name, and verify that the file location is correct.", MsgBoxStyle.Exclamation, "Export to Word")
                 Err.Clear()
                 ' Restoring the text also restores DocName through TextChanged.
@@ -176,6 +178,7 @@ Public Class frmExportToWord
         If DocName <> "" Then
             PreDocName = DocName
             Dim index As Integer
+            selectedItem = 0
             With Me.lstPanelTypes
                 For index = 0 To .Items.Count - 1
                     ' This check counts highlighted items, while ExportToWordApp exports checked
@@ -216,11 +219,12 @@ Public Class frmExportToWord
 
         ' Drops the last character, which must be the "%" the list items carry and
         ' cmbSize_LostFocus adds when none is typed, e.g. "75%" becomes "75". The size text must
-        ' not be empty here, since a length of -1 makes ToCharArray throw.
-        x = New String(cmbSize.Text.ToCharArray(0, Len(cmbSize.Text) - 1))
-        x = x / 100
-        percent = x / 100
+        ' not be empty, since a length of -1 makes ToCharArray throw; that error, or a text that
+        ' holds no number, ends the export through the Catch below.
         Try
+            x = New String(cmbSize.Text.ToCharArray(0, Len(cmbSize.Text) - 1))
+            x = x / 100
+            percent = x / 100
             ' The export always targets whatever document is active in Word, which may not be the
             ' one named in txtDoc.
             wdDoc = wdApp.ActiveDocument
@@ -311,9 +315,10 @@ Public Class frmExportToWord
             Me.Cursor = Cursors.WaitCursor
             Try
                 FileName = FilePath & DocName  'Save the file into a location folder (specified by the user).
-                ' Alerts are turned off so Save and SaveAs do not stop on Word prompts.
+                ' Alerts are turned off so Save and SaveAs do not stop on Word prompts, and turned
+                ' back on after the save.
                 wdApp.DisplayAlerts = Microsoft.Office.Interop.Word.WdAlertLevel.wdAlertsNone
-                If System.IO.File.Exists(FileName & ".doc") Then
+                If System.IO.File.Exists(FileName) OrElse System.IO.File.Exists(FileName & ".doc") Then
                     ' This dialog is always on top, so TopMost is cleared while saving to let
                     ' Word's windows come in front, then set again.
                     Me.TopMost = False
@@ -327,6 +332,7 @@ Public Class frmExportToWord
             Catch exp As Exception
                 MsgBox(exp.Message, MsgBoxStyle.Information, "Export to Word - Error")
             End Try
+            wdApp.DisplayAlerts = Microsoft.Office.Interop.Word.WdAlertLevel.wdAlertsAll
             Me.Cursor = Cursors.Default
         End If
 

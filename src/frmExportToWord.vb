@@ -9,13 +9,13 @@ Imports Microsoft.Office.Interop
 Public Class frmExportToWord
 
     ''' <summary>
-    ''' Count of highlighted list rows, added to by Export; the export runs only when it is above
-    ''' zero.
+    ''' Count of highlighted list rows, taken anew by each Export; the export runs only when it is
+    ''' above zero.
     ''' </summary>
     Private selectedItem As Integer
     ''' <summary>
     ''' Folder with a trailing backslash. It starts as the project folder and is replaced by the
-    ''' folder of any file picked in BrowseWordFile.
+    ''' folder of a file that BrowseWordFile takes.
     ''' </summary>
     Private FilePath As String
     Private cmm As New PBComm.cComm
@@ -51,13 +51,15 @@ Public Class frmExportToWord
         wdApp = GetObject(, "Word.Application")
         If Err.Number = 0 Then
             frm.Show("Linking to Microsoft Word...")
+            wdDoc = wdApp.ActiveDocument
             Application.DoEvents()
             Threading.Thread.Sleep(300)
         Else
+            ' The failed GetObject's error is cleared, so any error from CreateObject, such as 429
+            ' when Word cannot be started, ends the load.
+            Err.Clear()
             wdApp = CreateObject("Word.Application")
-            ' Only an error number above 429 ends the load; any other error is cleared and Word is
-            ' used as created.
-            If Err.Number > 429 Then
+            If Err.Number <> 0 Then
                 wdApp = Nothing
                 MsgBox(Err.Description, MsgBoxStyle.Information, "Export to Word")
                 Err.Clear()
@@ -73,7 +75,7 @@ Public Class frmExportToWord
         frm.Close()
 
         wdApp.Visible = True 'Make Visible 
-        wdDoc.Active()
+        wdDoc.Activate()
         If Not wdApp.WindowState = Word.WdWindowState.wdWindowStateMaximize Then wdApp.WindowState = Word.WdWindowState.wdWindowStateMaximize
         txtDoc.Text = wdDoc.Name
         ' Kept so a failed open in OpenExistingWordDoc can put the previous name back.
@@ -89,6 +91,7 @@ Public Class frmExportToWord
         ' The document is opened only when a different file was picked and could be read; a cancel
         ' or the same name leaves Word as it is.
         If BrowseWordFile() Then OpenExistingWordDoc() : bntOk.Focus() : Application.DoEvents()
+        Me.Cursor = Cursors.Default
     End Sub
 
     Private Sub bntExist_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bntExist.Click
@@ -114,7 +117,6 @@ Public Class frmExportToWord
                 ' the first 8 characters give "C:\Docs\".
                 ColonIndex = InStrRev(.FileName, IO.Path.DirectorySeparatorChar)
                 DocName = .FileName.Substring(ColonIndex)
-                FilePath = New String(.FileName.ToCharArray(0, ColonIndex))
 
                 If DocName = txtDoc.Text Then
                     Me.Cursor = Cursors.Default
@@ -132,6 +134,7 @@ Public Class frmExportToWord
                 End Try
                 If Not (myStream Is Nothing) Then
                     txtDoc.Text = DocName
+                    FilePath = New String(.FileName.ToCharArray(0, ColonIndex))
                     myStream.Close()
                 End If
 
@@ -159,9 +162,8 @@ Public Class frmExportToWord
                 .Visible = True
                 If Not .WindowState = Word.WdWindowState.wdWindowStateMaximize Then .WindowState = Word.WdWindowState.wdWindowStateMaximize
             Catch ex As Exception
-                ' Word is quit when the open fails. Restoring the text also restores DocName
-                ' through TextChanged.
-                .Quit()
+                ' Word and its open documents are left as they were when the open fails.
+                ' Restoring the text also restores DocName through TextChanged.
                 MsgBox("'" & DocName & "' could not be found." & vbCr & _
                        "Check the spelling of the file name, and verify that the file location is correct.", _
                        MsgBoxStyle.Exclamation, "Export to Word")
@@ -178,6 +180,7 @@ Public Class frmExportToWord
         ' DocName is empty only when the text box is blank.
         If DocName <> "" Then
             PreDocName = DocName
+            selectedItem = 0
             With lstPanelTypes
                 For i = 0 To .Items.Count - 1
                     If .GetSelected(i) Then selectedItem += 1
@@ -207,13 +210,16 @@ Public Class frmExportToWord
         count = lstPanelTypes.Items.Count - 1
 
         ' Drops the last character, the percent sign, so "50%" becomes "50". Dividing by 100
-        ' stores "0.5" back in RatioS, and that value is passed to ResizedBitmap.
-        Dim RatioS As String = New String(cmbSize.Text.ToCharArray(0, Len(cmbSize.Text) - 1))
-        RatioS = RatioS / 100
-        Dim Ratio As Double = RatioS / 100
+        ' stores "0.5" back in RatioS, and that value is passed to ResizedBitmap. An empty box, or
+        ' one that holds no number, ends the export through the Catch below.
+        Dim RatioS As String
+        Dim Ratio As Double
         Dim SelCount As Integer
 
         Try
+            RatioS = New String(cmbSize.Text.ToCharArray(0, Len(cmbSize.Text) - 1))
+            RatioS = RatioS / 100
+            Ratio = RatioS / 100
             ' Export always targets whatever document is active in Word, whichever button chose
             ' it.
             wdDoc = wdApp.ActiveDocument
@@ -293,10 +299,11 @@ Public Class frmExportToWord
             Try
                 fPath = FilePath & DocName
                 wdApp.DisplayAlerts = Word.WdAlertLevel.wdAlertsNone
-                ' The existence test adds ".doc" to the name. If that file is found, the active
-                ' document is saved in place; otherwise SaveAs writes to FilePath plus DocName.
-                ' DisplayAlerts is set to none first so Word raises no prompts.
-                If IO.File.Exists(fPath & ".doc") Then
+                ' The existence test takes the name as it is or with ".doc" added. If that file is
+                ' found, the active document is saved in place; otherwise SaveAs writes to FilePath
+                ' plus DocName. DisplayAlerts is set to none first so Word raises no prompts, and
+                ' set back to all after the save.
+                If IO.File.Exists(fPath) OrElse IO.File.Exists(fPath & ".doc") Then
                     ' TopMost is dropped while Word saves so this form does not stay above Word,
                     ' then it is restored.
                     Me.TopMost = False
@@ -310,6 +317,7 @@ Public Class frmExportToWord
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Information, "Export to Word - Error")
             End Try
+            wdApp.DisplayAlerts = Word.WdAlertLevel.wdAlertsAll
             Me.Cursor = Cursors.Default
         End If
     End Sub

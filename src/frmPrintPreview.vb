@@ -17,7 +17,7 @@ Public Class frmPrintPreview
     ''' </summary>
     Private boolShowSurfaceColor As Boolean = True
     Private booShowFabricColorLegend As Boolean = True
-    Private boolShowNote As Boolean
+    Private boolShowNote As Boolean = True
     Private boolShowPageNum As Boolean
     Private boolShowCharge As Boolean
     Private bCopy As Boolean
@@ -366,6 +366,9 @@ Public Class frmPrintPreview
             Next_Type = 0
         Catch exep As Exception
             MessageBox.Show(exep.Message & vbCr & exep.ToString, "Print error")
+            ' The next preview or print starts again from the first type.
+            Next_Type = 0
+            more = False
         End Try
 
     End Sub
@@ -407,6 +410,8 @@ Public Class frmPrintPreview
 
                 'set default settings based on user selections
                 myPrintDocument.DefaultPageSettings = .PageSettings
+                ' The print dialog opens with this orientation next.
+                PageLandscape = .PageSettings.Landscape
                 myPrintDocument.PrinterSettings = .PrinterSettings
 
                 'Set document
@@ -653,6 +658,8 @@ Public Class frmPrintPreview
 
         Catch exp As Exception
             MsgBox(exp.ToString & vbCr & exp.Message, MsgBoxStyle.Critical, "ProjectPanel")
+            ' Closes whichever of the three files was still open.
+            FileClose()
         End Try
 
     End Sub
@@ -899,6 +906,8 @@ Public Class frmPrintPreview
 
         ' Return the text size in a SizeF structure.
         Dim size As SizeF = gr.MeasureString(txt, fnt)
+        fnt.Dispose()
+        gr.Dispose()
         TextSize = size
     End Function
 #End Region
@@ -911,10 +920,10 @@ Public Class frmPrintPreview
     End Sub
     ''' <summary>
     ''' The page rectangle is shrunk by 72 units on every side. For each type, the bitmap is drawn
-    ''' on the C1Pdf document, any existing &lt;type&gt;.pdf in the project folder is deleted, and
-    ''' the document is saved there. Each saved file is opened with its associated program if one is
-    ''' registered; otherwise a message gives the folder. Exceptions are swallowed, and the cursor
-    ''' is still reset afterwards.
+    ''' on the cleared C1Pdf document, any existing &lt;type&gt;.pdf in the project folder is
+    ''' deleted, and the document is saved there. Each saved file is opened with its associated program if one is
+    ''' registered; otherwise a message gives the folder. An exception ends the export with its
+    ''' message, and the cursor is still reset afterwards.
     ''' </summary>
     Private Sub ExportToPDF()
 
@@ -924,6 +933,8 @@ Public Class frmPrintPreview
             rcPage.Inflate(-72, -72)
 
             For i As Integer = 0 To TypeIndex - 1
+                ' Each file holds only its own type's picture.
+                C1Pdf.Clear()
                 C1Pdf.DrawImage(PanelTypeDocument(i), rcPage)
                 If IO.File.Exists(strTheProjectPath & "\" & PanelTypeName(i) & ".pdf") Then Kill(strTheProjectPath & "\" & PanelTypeName(i) & ".pdf")
                 C1Pdf.Save(strTheProjectPath & "\" & PanelTypeName(i) & ".pdf")
@@ -936,7 +947,7 @@ Public Class frmPrintPreview
                 End If
             Next
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "ProjectPanel")
         End Try
         Me.Cursor = Cursors.Default
 
@@ -1239,24 +1250,24 @@ Public Class frmPrintPreview
         typeHeight = pnlType.Height
 
 
-        ' In designer order, toolbar items 7 to 11 are PDF, the second separator, PrePage, First
-        ' and NextPage.
+        ' In designer order, toolbar items 8 to 12 are the second separator, PrePage, First,
+        ' NextPage and Last.
         If TypeIndex <= 1 Then
             With tbrPrint
-                .Items(7).Visible = False
                 .Items(8).Visible = False
                 .Items(9).Visible = False
                 .Items(10).Visible = False
-
                 .Items(11).Visible = False
+
+                .Items(12).Visible = False
             End With
         Else
             With tbrPrint
-                .Items(11).Visible = True
-                .Items(7).Visible = True
+                .Items(12).Visible = True
                 .Items(8).Visible = True
                 .Items(9).Visible = True
                 .Items(10).Visible = True
+                .Items(11).Visible = True
 
             End With
         End If

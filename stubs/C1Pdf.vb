@@ -1,5 +1,5 @@
 ' Stand-in for the commercial PDF control that frmPrintPreview holds: the pictures drawn since it
-' was created go on one page, and Save writes that page as a PDF file through PDFsharp.
+' was created or cleared go on one page, and Save writes that page as a PDF file through PDFsharp.
 Imports PdfSharp.Drawing
 
 Namespace Global.C1.C1Pdf
@@ -18,6 +18,10 @@ Namespace Global.C1.C1Pdf
             Dim scale As Single = Math.Min(rc.Width / picture.Width, rc.Height / picture.Height)
             Dim w As Single = picture.Width * scale, h As Single = picture.Height * scale
             pictures.Add(New KeyValuePair(Of Image, RectangleF)(picture, New RectangleF(rc.X + (rc.Width - w) / 2, rc.Y + (rc.Height - h) / 2, w, h)))
+        End Sub
+
+        Public Sub Clear()
+            pictures.Clear()
         End Sub
 
         Public Sub Save(ByVal fileName As String)

@@ -78,7 +78,7 @@ Namespace Global.Microsoft.Office.Interop.Word
         End Sub
 
         ''' <summary>Makes this the active document.</summary>
-        Public Sub Active()
+        Public Sub Activate()
             app.Active = Me
         End Sub
 

@@ -82,6 +82,25 @@ Module Tests
         CType(dialog.AcceptButton, Button).PerformClick()
     End Sub
 
+    ' Picks a file named like the open one in another folder, which is not opened, then saves.
+    Private Sub SameNameElsewhere(ByVal exist As Button, ByVal save As Button, ByVal title As String, ByVal name As String)
+        Directory.CreateDirectory(Path.Combine(folder, "other"))
+        File.WriteAllText(Path.Combine(folder, "other", name), "other")
+        DriveNext(title, Sub(d) PickFile(d, Path.Combine(folder, "other", name)))
+        exist.PerformClick()
+        save.PerformClick()
+    End Sub
+
+    ' Clicks Export with the size box emptied; an exception out of it is noted as a crash.
+    Private Sub EmptySize(ByVal size As ComboBox, ByVal export As Button)
+        size.Text = ""
+        Try
+            export.PerformClick()
+        Catch ex As Exception
+            Seen.Add("crash " & ex.Message)
+        End Try
+    End Sub
+
     Private Sub OpenSample()
         folder = Path.Combine(Path.GetTempPath(), "PBPrintTest" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(folder)
@@ -142,6 +161,7 @@ Module Tests
         pic.Refresh()
         Graphics.FromImage(shot).CopyFromScreen(pic.PointToScreen(New Point(pic.Width \ 2, pic.Height \ 2)), Point.Empty, shot.Size)
         Check("page view shows the picture and its colour labels", shot.GetPixel(0, 0).ToArgb <> pic.BackColor.ToArgb AndAlso ColorText_Out(0).Visible AndAlso ColorText_Out(0).Text = "Navy")
+        Check("with notes shown the option grid ends inside the page", CType(Field("pnlOptions"), Panel).Bottom <= CType(Field("pnlBackGround"), Panel).ClientSize.Height)
         CType(Field("NextPage"), ToolStripButton).PerformClick()
         Check("next page", Page() = "2")
         CType(Field("Last"), ToolStripButton).PerformClick()
@@ -168,6 +188,7 @@ Module Tests
         CType(Field("mnuPDF"), ToolStripMenuItem).PerformClick()
         Dim pdf As String = Path.Combine(folder, "B200.pdf")
         Check("PDF export writes a PDF per type", File.Exists(pdf) AndAlso File.ReadAllText(pdf).StartsWith("%PDF"))
+        Check("each PDF holds only its own type's picture", Text.RegularExpressions.Regex.Matches(File.ReadAllText(Path.Combine(folder, "C300.pdf")), "/Subtype\s*/Image").Count = 1)
         For Each f As String In Directory.GetFiles(folder, "*.bmp")
             File.Delete(f)
         Next
@@ -257,6 +278,8 @@ Module Tests
                                             x.bntExist.PerformClick()
                                             x.bntOk.PerformClick()
                                             x.bntSave.PerformClick()
+                                            SameNameElsewhere(x.bntExist, x.bntSave, "Browse for Excel file...", "Book1.xls")
+                                            EmptySize(x.cmbSize, x.bntOk)
                                             x.Close()
                                         End Sub)
         CType(Field("mnuExcel"), ToolStripMenuItem).PerformClick()
@@ -270,6 +293,8 @@ Module Tests
         End If
         Check("Excel export pastes the checked types at the size chosen, into a new and then the saved workbook",
               pictures IsNot Nothing AndAlso pictures.Count = 4 AndAlso Image.FromStream(New MemoryStream(pictures(0).Data)).Width = PanelTypeDocument(0).Width \ 2)
+        Check("Excel save turns alerts back on and leaves a book of the same name in another folder alone", xlAPP.DisplayAlerts AndAlso File.ReadAllText(Path.Combine(folder, "other", "Book1.xls")) = "other")
+        Check("Excel export with an empty size box ends with a message", Seen.Any(Function(s) s.StartsWith("Export to Excel - Error")) AndAlso Not Seen.Any(Function(s) s.StartsWith("crash")))
     End Sub
 
     Sub ExportToWord()
@@ -283,6 +308,8 @@ Module Tests
                                            w.bntExist.PerformClick()
                                            w.bntOk.PerformClick()
                                            w.bntSave.PerformClick()
+                                           SameNameElsewhere(w.bntExist, w.bntSave, "Browse for Existing Document", "Document1.doc")
+                                           EmptySize(w.cmbSize, w.bntOk)
                                            w.Close()
                                        End Sub)
         CType(Field("mnuWord"), ToolStripMenuItem).PerformClick()
@@ -299,5 +326,7 @@ Module Tests
         End If
         Check("Word export pastes the checked types at the size chosen, into a new and then the saved document",
               sizes.Count = 4 AndAlso sizes(0) = PanelTypeDocument(0).Width \ 2)
+        Check("Word save turns alerts back on and leaves a document of the same name in another folder alone", wdApp.DisplayAlerts = Microsoft.Office.Interop.Word.WdAlertLevel.wdAlertsAll AndAlso IO.File.ReadAllText(Path.Combine(folder, "other", "Document1.doc")) = "other")
+        Check("Word export with an empty size box ends with a message", Seen.Any(Function(s) s.StartsWith("Export to Word - Error")) AndAlso Not Seen.Any(Function(s) s.StartsWith("crash")))
     End Sub
 End Module
