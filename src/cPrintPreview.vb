@@ -81,7 +81,7 @@ Public Class cPrintPreview
         DrawPicture(g, surfaceImage, bottomLimit - CurrentY, 0, 0)
     End Sub
 
-    Public Sub DrawFabricLedgend(ByVal g As Graphics, ByVal show As Boolean)
+    Public Sub DrawFabricLegend(ByVal g As Graphics, ByVal show As Boolean)
         If Not show Then Exit Sub
         For k As Integer = 0 To 1
             DrawLine(g, Fabric_Color_Legend(typeNo, k))

@@ -16,7 +16,7 @@ Public Class frmPrintPreview
     ''' draw.
     ''' </summary>
     Private boolShowSurfaceColor As Boolean = True
-    Private booShowFabricColorLegend As Boolean = True
+    Private boolShowFabricColorLegend As Boolean = True
     Private boolShowNote As Boolean = True
     Private boolShowPageNum As Boolean
     Private boolShowCharge As Boolean
@@ -160,7 +160,7 @@ Public Class frmPrintPreview
                     .Text = "C" & i.ToString
                     .AutoSize = True
                     .BackColor = Color.White
-                    .Location = New Point(loc.X + (370), loc.Y)
+                    .Location = New Point(loc.X + 370, loc.Y)
                     loc.Y = loc.Y + (.Height + 1)
                     Me.Controls.Add(lb1)
                     .Parent = pnlType
@@ -251,7 +251,7 @@ Public Class frmPrintPreview
         Dim z As Short
 
         myPrintDocument.Print()
-        For z = 0 To CShort(TypeIndex - 1)
+        For z = 0 To TypeIndex - 1
             PanelTypeDocument(z) = PanelTypeDocument_tmp(z)
         Next
 
@@ -334,8 +334,8 @@ Public Class frmPrintPreview
                         If boolShowSurfaceColor Then
                             .DrawSurfaceImage(e.Graphics, boolShowSurfaceColor)
                         End If
-                        If booShowFabricColorLegend Then
-                            .DrawFabricLedgend(e.Graphics, booShowFabricColorLegend)
+                        If boolShowFabricColorLegend Then
+                            .DrawFabricLegend(e.Graphics, boolShowFabricColorLegend)
                         End If
                         .DrawPanelType(e.Graphics, i, boolShowPageNum)
                         .DrawNotes(e.Graphics, boolShowNote, i)
@@ -423,7 +423,7 @@ Public Class frmPrintPreview
     End Sub
 #End Region
 
-#Region "PDF Exports"
+#Region "Word and Excel exports"
     ''' <summary>
     ''' Both export forms run modally. DoEvents then handles any pending messages before control
     ''' returns to this form.
@@ -464,9 +464,9 @@ Public Class frmPrintPreview
         cmm.INI_Write("Print", "Surface Color", boolShowSurfaceColor, strINIPath)
     End Sub
     Private Sub ShowFabricColorLegend()
-        pnlLegend.Visible = booShowFabricColorLegend
+        pnlLegend.Visible = boolShowFabricColorLegend
 
-        cmm.INI_Write("Print", "Fabric Color", booShowFabricColorLegend, strINIPath)
+        cmm.INI_Write("Print", "Fabric Color", boolShowFabricColorLegend, strINIPath)
     End Sub
     ''' <summary>
     ''' Stacks the visible header panels from the top in the order surface, legend, type. pnlType
@@ -478,7 +478,7 @@ Public Class frmPrintPreview
     Private Sub ChangePagelayout()
 
         If boolShowSurfaceColor Then
-            If booShowFabricColorLegend Then
+            If boolShowFabricColorLegend Then
                 pnlSurface.Top = 0
                 pnlLegend.Top = pnlSurface.Bottom
                 pnlType.Top = pnlLegend.Bottom
@@ -490,7 +490,7 @@ Public Class frmPrintPreview
                 pnlType.Height = typeHeight + pnlLegend.Height
             End If
         Else
-            If booShowFabricColorLegend Then
+            If boolShowFabricColorLegend Then
 
                 pnlLegend.Top = 0
                 pnlType.Top = pnlLegend.Bottom
@@ -536,13 +536,13 @@ Public Class frmPrintPreview
             boolShowSurfaceColor = CBool(cmm.INI_Read("Print", "Surface Color", strINIPath, True))
             mnuSurface.Checked = boolShowSurfaceColor
 
-            booShowFabricColorLegend = CBool(cmm.INI_Read("Print", "Fabric Color", strINIPath, True))
-            mnuFab.Checked = booShowFabricColorLegend
+            boolShowFabricColorLegend = CBool(cmm.INI_Read("Print", "Fabric Color", strINIPath, True))
+            mnuFab.Checked = boolShowFabricColorLegend
         Else
             mnuSurface.Visible = False
             mnuFab.Visible = False
             boolShowSurfaceColor = False
-            booShowFabricColorLegend = False
+            boolShowFabricColorLegend = False
         End If
 
         ShowSurfaceColorLegend()
@@ -703,9 +703,7 @@ Public Class frmPrintPreview
     ''' grid and the notes. It also sets CurrentPage, which copy and PanelTypeToExport use.
     ''' </summary>
     Public Sub PaintPage(Index As Short)
-        Dim tag As Integer
         Dim i As Integer
-        tag = Index
 
         If showColorLegend Then
 
@@ -719,24 +717,24 @@ Public Class frmPrintPreview
             For ft As Integer = 0 To 1  'Front and back
                 If ft = 0 Then
                     For i = 0 To ColorLabelIndex
-                        If OutsideColorTextLabel(tag, ft, i) = "" Then
+                        If OutsideColorTextLabel(Index, ft, i) = "" Then
                             ColorText_Out(i).Visible = False
                         Else
-                            ColorText_Out(i).Text = OutsideColorTextLabel(tag, ft, i)
+                            ColorText_Out(i).Text = OutsideColorTextLabel(Index, ft, i)
                             ColorText_Out(i).Visible = ShowColorLabel
-                            ColorText_Out(i).Top = OutsideColorTextTop(tag, ft, i)
+                            ColorText_Out(i).Top = OutsideColorTextTop(Index, ft, i)
                         End If
                     Next
 
                 Else
 
                     For i = 0 To ColorLabelIndex
-                        If InsideColorTextLabel(tag, ft, i) = "" Then
+                        If InsideColorTextLabel(Index, ft, i) = "" Then
                             ColorText_In(i).Visible = False
                         Else
-                            ColorText_In(i).Text = InsideColorTextLabel(tag, ft, i)
+                            ColorText_In(i).Text = InsideColorTextLabel(Index, ft, i)
                             ColorText_In(i).Visible = ShowColorLabel
-                            ColorText_In(i).Top = InsideColorTextTop(tag, ft, i)
+                            ColorText_In(i).Top = InsideColorTextTop(Index, ft, i)
                         End If
                     Next
 
@@ -745,7 +743,7 @@ Public Class frmPrintPreview
 
         End If
 
-        picPanelTypePreview.Image = PanelTypeDocument(tag)
+        picPanelTypePreview.Image = PanelTypeDocument(Index)
         lblProjectName.Text = strTheProjectName
         lblPanelType.Text = PanelTypeName(Index)
         lblTypeDesc.Text = PanelTypeDescription(Index)
@@ -1007,7 +1005,7 @@ Public Class frmPrintPreview
     Private Sub PaintAllPages()
         Dim x As Short
 
-        For x = 0 To CShort(TypeIndex - 1)
+        For x = 0 To TypeIndex - 1
             PaintPage(x)
             OptionGridRows(x) = PanelOptionsView(x).ItemCount + 1
 
@@ -1045,7 +1043,7 @@ Public Class frmPrintPreview
         If Wait Then Exit Sub
         With mnuFab
             .Checked = Not (.Checked)
-            booShowFabricColorLegend = .Checked
+            boolShowFabricColorLegend = .Checked
             ShowFabricColorLegend()
             ChangePagelayout()
         End With
@@ -1100,9 +1098,7 @@ Public Class frmPrintPreview
     ''' </summary>
     Private Sub tbrPrint_ItemClicked(sender As Object, e As ToolStripItemClickedEventArgs) Handles tbrPrint.ItemClicked
         If Wait Then Exit Sub
-        Dim Idx As Integer = CInt(lblM.Text) - 1
-        Dim T As String = e.ClickedItem.Tag.ToString
-        Select Case T
+        Select Case e.ClickedItem.Tag.ToString
             Case "Save"
                 SaveNotes(CShort(lblM.Text) - 1)
             Case "WordApp"
@@ -1139,12 +1135,12 @@ Public Class frmPrintPreview
         End If
     End Sub
     ''' <summary>
-    ''' While PasteToAutoCAD is True, each tick reads the state of key code 2. A negative result
-    ''' ends the wait: the flag is cleared and the form is shown again.
+    ''' While PasteToAutoCAD is True, each tick reads the state of the right mouse button. A negative
+    ''' result ends the wait: the flag is cleared and the form is shown again.
     ''' </summary>
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         If PasteToAutoCAD Then
-            Dim state As Int16 = PBComm.cCaptureKey.GetAsyncKeyState(2)
+            Dim state As Int16 = PBComm.cCaptureKey.GetAsyncKeyState(Keys.RButton)
             If state < 0 Then
 
                 PasteToAutoCAD = False
