@@ -29,7 +29,7 @@ Public Class frmExportToExcel
         xlAPP = GetObject(, "Excel.Application")
         If Not xlAPP Is Nothing Then
             frm.Show("Linking to Microsoft Excel...")
-            XlBOok = xlAPP.ActiveWorkbook
+            XlBook = xlAPP.ActiveWorkbook
             ' Lets the status form paint before the thread sleeps.
             Application.DoEvents()
             Threading.Thread.Sleep(300)
@@ -38,7 +38,6 @@ Public Class frmExportToExcel
             ' No Excel object closes the dialog. Err may still hold the failed GetObject's number.
             If xlAPP Is Nothing Then
                 Err.Clear()
-                xlAPP = Nothing
                 MsgBox("Microsoft Excel is not installed in you'r computer.", _
                             MsgBoxStyle.Information, "Export to Excel")
                 Me.Close()
@@ -48,11 +47,11 @@ Public Class frmExportToExcel
             frm.Show("Starting Microsoft Excel...")
             Application.DoEvents()
             Threading.Thread.Sleep(100)
-            XlBOok = xlAPP.Workbooks.Add()
+            XlBook = xlAPP.Workbooks.Add()
         End If
         frm.Close()
 
-        txtBook.Text = XlBOok.Name
+        txtBook.Text = XlBook.Name
         ' Kept so a failed open can put the previous name back.
         PreBookName = txtBook.Text
         xlAPP.Visible = True
@@ -86,8 +85,8 @@ Public Class frmExportToExcel
         End Try
         With xlAPP
             Try
-                XlBOok = .Workbooks.Add()
-                txtBook.Text = XlBOok.Name
+                XlBook = .Workbooks.Add()
+                txtBook.Text = XlBook.Name
                 .Visible = True
                 SelectedRange = GetSelectedRange(xlAPP.ActiveCell.Address())
                 .WindowState = Excel.XlWindowState.xlMaximized
@@ -180,17 +179,17 @@ Public Class frmExportToExcel
         End Try
         With xlAPP
             Try
-                XlBOok = .Workbooks.Open(FilePath & BookName)
+                XlBook = .Workbooks.Open(FilePath & BookName)
                 .Visible = True
             Catch exp As Exception
-                MsgBox("'" & BookName & "' could not be found." & Chr(13) & _
+                MsgBox("'" & BookName & "' could not be found." & vbCr & _
                        "Check the spelling of the file name, and verify that the file " & _
                        "location is correct.", MsgBoxStyle.Exclamation, "Export to Excel")
                 Err.Clear()
                 ExcelError = True
                 ' Restoring the text also restores BookName through TextChanged.
                 txtBook.Text = PreBookName
-                XlBOok = Nothing
+                XlBook = Nothing
                 Exit Sub
             End Try
         End With
@@ -232,7 +231,7 @@ Public Class frmExportToExcel
 
     Private Sub ExportToExcelApp()
         Dim i As Integer , z As Integer
-        Dim StartRange As String = "", EndRange As String = ""
+        Dim ColumnLetters As String = "", RowDigits As String = ""
         Dim c As Integer, PanelTypesNum As Integer
 
         PanelTypesNum = lstPanelTypes.Items.Count - 1
@@ -245,9 +244,9 @@ Public Class frmExportToExcel
             resizedPercent = resizedPercent / 100
             ' Re-reads the active workbook and sheet, so the export goes wherever the user is
             ' working in Excel, not to the book named in txtBook.
-            XlBOok = xlAPP.ActiveWorkbook
-            XlSheet = XlBOok.ActiveSheet
-            BookName = XlBOok.Name
+            XlBook = xlAPP.ActiveWorkbook
+            XlSheet = XlBook.ActiveSheet
+            BookName = XlBook.Name
             SheetName = XlSheet.Name
             SelectedRange = GetSelectedRange(xlAPP.ActiveCell.Address())
         Catch exp As Exception
@@ -264,14 +263,14 @@ Public Class frmExportToExcel
                 Clipboard.SetDataObject(PanelTypeDocument(z))
                 Try
                     ' Splits the cell address into column letters and row digits, so "B12" gives
-                    ' StartRange "B" and EndRange "12".
+                    ' ColumnLetters "B" and RowDigits "12".
                     For i = 0 To SelectedRange.Length - 1
                         If Not IsNumeric(SelectedRange.Substring(i, 1)) Then
-                            StartRange += SelectedRange.Substring(i, 1)
-                            StartRange = StartRange.Trim
+                            ColumnLetters += SelectedRange.Substring(i, 1)
+                            ColumnLetters = ColumnLetters.Trim
                         Else
-                            EndRange += SelectedRange.Substring(i, 1)
-                            EndRange = EndRange.Trim
+                            RowDigits += SelectedRange.Substring(i, 1)
+                            RowDigits = RowDigits.Trim
                         End If
                     Next i
                     With XlSheet
@@ -281,10 +280,10 @@ Public Class frmExportToExcel
                         .PasteSpecial("Bitmap")
                         ' Anchors the next picture one row below the current one in the same
                         ' column, so "B12" becomes "B13".
-                        SelectedRange = StartRange & CInt(EndRange) + 1
+                        SelectedRange = ColumnLetters & CInt(RowDigits) + 1
                         ' Both parts are built with +=, so they must be emptied before the next
                         ' picture's address is split.
-                        StartRange = Nothing : EndRange = Nothing
+                        ColumnLetters = Nothing : RowDigits = Nothing
                     End With
                 Catch exp As Exception
                     MsgBox(exp.Message, MsgBoxStyle.Critical, "Export to Excel - Error")

@@ -2,7 +2,7 @@
 ' panel-type pictures into the active sheet, one per row going down from the active cell. Load
 ' attaches to Excel or starts it, the New and Exist buttons switch the target workbook, Export
 ' resizes and pastes, and Save writes the workbook back to disk. The handlers share Excel objects
-' and names (xlAPP, XlBOok, BookName, SelectedRange) held outside this class. BookName is fed only
+' and names (xlAPP, XlBook, BookName, SelectedRange) held outside this class. BookName is fed only
 ' through txtBook's TextChanged event, so any code that sets txtBook.Text also changes the
 ' workbook that Export and Save act on.
 Imports Microsoft.Office.Interop
@@ -22,7 +22,7 @@ Public Class frmExportToExcel
     Dim cmm As New cComm
 
     Private Sub frmExportExcel_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim frm2Enabled As New frmStatus
+        Dim frm As New frmStatus
         Me.Icon = iconicon
 
         ' One row per panel type, so a row index equals the panel-type index used by
@@ -43,8 +43,8 @@ Public Class frmExportToExcel
         ' raising, which sends control to the start-Excel branch.
         xlAPP = GetObject(, "Excel.Application")
         If Not xlAPP Is Nothing Then
-            frm2Enabled.Show("Linking to Microsoft Excel...")
-            XlBOok = xlAPP.ActiveWorkbook
+            frm.Show("Linking to Microsoft Excel...")
+            XlBook = xlAPP.ActiveWorkbook
             Application.DoEvents()
             Threading.Thread.Sleep(300)
         Else
@@ -53,21 +53,20 @@ Public Class frmExportToExcel
             ' the dialog closes. Err may still hold the failed GetObject's number.
             If xlAPP Is Nothing Then
                 Err.Clear()
-                xlAPP = Nothing
                 MsgBox("Microsoft Excel is not installed in you'r computer.", MsgBoxStyle.Information, "Export to Excel")
                 Me.Close()
                 Exit Sub
             End If
             Err.Clear()
-            frm2Enabled.Show("Starting Microsoft Excel...")
+            frm.Show("Starting Microsoft Excel...")
             Application.DoEvents()
             Threading.Thread.Sleep(100)
-            XlBOok = xlAPP.Workbooks.Add
+            XlBook = xlAPP.Workbooks.Add
         End If
-        frm2Enabled.Close()
+        frm.Close()
         ' Filling the text box also sets BookName and PreBookName, the name the open-failure path
         ' falls back to.
-        txtBook.Text = XlBOok.Name
+        txtBook.Text = XlBook.Name
         PreBookName = txtBook.Text
         xlAPP.Visible = True
         If xlAPP.WindowState <> Excel.XlWindowState.xlMaximized Then
@@ -109,8 +108,8 @@ Public Class frmExportToExcel
 
         With xlAPP
             Try
-                XlBOok = .Workbooks.Add()
-                txtBook.Text = XlBOok.Name
+                XlBook = .Workbooks.Add()
+                txtBook.Text = XlBook.Name
                 .Visible = True
                 ' Records the active cell of the new book as the first paste position.
                 SelectedRange = GetSelectedRange(xlAPP.ActiveCell.Address)
@@ -212,20 +211,20 @@ Public Class frmExportToExcel
 
         With xlAPP
             Try
-                XlBOok = .Workbooks.Open(FilePath & BookName)
+                XlBook = .Workbooks.Open(FilePath & BookName)
                 .Visible = True
 
             Catch ex
                 ' On failure Excel and its open workbooks are left as they were, and the text box
                 ' falls back to the previous workbook name.
-                MsgBox("'" & BookName & "' could not be found." & Chr(13) & _
+                MsgBox("'" & BookName & "' could not be found." & vbCr & _
                         "Check the spelling of the file name, and verify that the file location is correct.", _
                         MsgBoxStyle.Exclamation, "Export to Excel")
 
                 Err.Clear()
                 ExcelError = True
                 txtBook.Text = PreBookName
-                XlBOok = Nothing
+                XlBook = Nothing
             End Try
         End With
 
@@ -276,9 +275,9 @@ Public Class frmExportToExcel
             sizep = sizep / 100
             ' The target is whatever workbook and sheet are active in Excel right now, not
             ' necessarily the one named in the text box.
-            XlBOok = xlAPP.ActiveWorkbook
-            XlSheet = XlBOok.ActiveSheet
-            BookName = XlBOok.Name
+            XlBook = xlAPP.ActiveWorkbook
+            XlSheet = XlBook.ActiveSheet
+            BookName = XlBook.Name
             SheetName = XlSheet.Name
             SelectedRange = GetSelectedRange(xlAPP.ActiveCell.Address)
 
@@ -293,7 +292,7 @@ Public Class frmExportToExcel
                 PanelTypeDocument(x) = cmm.ResizedBitmap(sizep, PanelTypeDocument_tmp(x))
                 Clipboard.SetDataObject(PanelTypeDocument(x))
                 Try
-                    ColNumb = (SelectedRange.Length) - 1
+                    ColNumb = SelectedRange.Length - 1
                     Dim Ri As Integer
                     ' Splits the address into its letters and its digits, e.g. "B3" gives tmpC "B"
                     ' and tmpR "3".

@@ -39,7 +39,6 @@ Public Class frmExportToWord
             ' No Word object ends the load. Err may still hold the failed GetObject's number.
             If wdApp Is Nothing Then
                 Err.Clear()
-                wdApp = Nothing
                 MsgBox(Err.Description, vbInformation, "Export to Word")
                 Me.Close()
                 Exit Sub
@@ -156,7 +155,7 @@ Public Class frmExportToWord
                 End With
             Catch e4 As Exception
                 ' A failed open leaves Word and its open documents as they were.
-                MsgBox("'" & DocName & "' could not be found." & Chr(13) & "Check the spelling of the file name, and verify that the file location is correct.", MsgBoxStyle.Exclamation, "Export to Word")
+                MsgBox("'" & DocName & "' could not be found." & vbCr & "Check the spelling of the file name, and verify that the file location is correct.", MsgBoxStyle.Exclamation, "Export to Word")
                 Err.Clear()
                 ' Restoring the text also restores DocName through TextChanged.
                 txtDoc.Text = PreDocName
@@ -190,7 +189,7 @@ Public Class frmExportToWord
             End With
 
             If selectedItem = 0 Then
-                MsgBox("No panel type was selected to export.", 64, "Export to Word")
+                MsgBox("No panel type was selected to export.", MsgBoxStyle.Information, "Export to Word")
                 Me.Cursor = Cursors.Default
                 Exit Sub
             End If
@@ -215,7 +214,6 @@ Public Class frmExportToWord
         Dim t As Integer = 0
         Dim index As Integer = lstPanelTypes.Items.Count - 1
         Dim x As String
-        Dim percent As Double
 
         ' Drops the last character, which must be the "%" the list items carry and
         ' cmbSize_LostFocus adds when none is typed, e.g. "75%" becomes "75". The size text must
@@ -224,7 +222,6 @@ Public Class frmExportToWord
         Try
             x = New String(cmbSize.Text.ToCharArray(0, Len(cmbSize.Text) - 1))
             x = x / 100
-            percent = x / 100
             ' The export always targets whatever document is active in Word, which may not be the
             ' one named in txtDoc.
             wdDoc = wdApp.ActiveDocument
@@ -257,7 +254,7 @@ Public Class frmExportToWord
             End If
         Next selected
         If t = 0 Then
-            MsgBox("Select a panel type to export.", 64, "Export to Word")
+            MsgBox("Select a panel type to export.", MsgBoxStyle.Information, "Export to Word")
         End If
     End Sub
     ' ********** Create a new Microsoft Word document. *************
@@ -322,11 +319,11 @@ Public Class frmExportToWord
                     ' This dialog is always on top, so TopMost is cleared while saving to let
                     ' Word's windows come in front, then set again.
                     Me.TopMost = False
-                    wdApp.Activedocument.Save()
+                    wdApp.ActiveDocument.Save()
                     Application.DoEvents()
                     Me.TopMost = True
                 Else
-                    wdApp.ActiveDocument.Saveas(FileName)
+                    wdApp.ActiveDocument.SaveAs(FileName)
                 End If
                 bntOk.Focus()
             Catch exp As Exception

@@ -102,7 +102,7 @@ Public Class frmExportToWord
     Private Function BrowseWordFile() As Boolean
         Dim myStream As IO.Stream = Nothing
         Dim DocName As String
-        Dim ColonIndex As Integer
+        Dim SeparatorIndex As Integer
         Dim TheFileDialog As New OpenFileDialog
 
         With TheFileDialog
@@ -115,8 +115,8 @@ Public Class frmExportToWord
                 ' InStrRev is 1-based, so it gives the count of characters up to and including the
                 ' last folder separator. For "C:\Docs\a.doc" it is 8, so Substring(8) gives "a.doc" and
                 ' the first 8 characters give "C:\Docs\".
-                ColonIndex = InStrRev(.FileName, IO.Path.DirectorySeparatorChar)
-                DocName = .FileName.Substring(ColonIndex)
+                SeparatorIndex = InStrRev(.FileName, IO.Path.DirectorySeparatorChar)
+                DocName = .FileName.Substring(SeparatorIndex)
 
                 If DocName = txtDoc.Text Then
                     Me.Cursor = Cursors.Default
@@ -134,7 +134,7 @@ Public Class frmExportToWord
                 End Try
                 If Not (myStream Is Nothing) Then
                     txtDoc.Text = DocName
-                    FilePath = New String(.FileName.ToCharArray(0, ColonIndex))
+                    FilePath = New String(.FileName.ToCharArray(0, SeparatorIndex))
                     myStream.Close()
                 End If
 
@@ -213,13 +213,11 @@ Public Class frmExportToWord
         ' stores "0.5" back in RatioS, and that value is passed to ResizedBitmap. An empty box, or
         ' one that holds no number, ends the export through the Catch below.
         Dim RatioS As String
-        Dim Ratio As Double
         Dim SelCount As Integer
 
         Try
             RatioS = New String(cmbSize.Text.ToCharArray(0, Len(cmbSize.Text) - 1))
             RatioS = RatioS / 100
-            Ratio = RatioS / 100
             ' Export always targets whatever document is active in Word, whichever button chose
             ' it.
             wdDoc = wdApp.ActiveDocument
@@ -307,11 +305,11 @@ Public Class frmExportToWord
                     ' TopMost is dropped while Word saves so this form does not stay above Word,
                     ' then it is restored.
                     Me.TopMost = False
-                    wdApp.Activedocument.Save()
+                    wdApp.ActiveDocument.Save()
                     Application.DoEvents()
                     Me.TopMost = True
                 Else
-                    wdApp.ActiveDocument.Saveas(fPath)
+                    wdApp.ActiveDocument.SaveAs(fPath)
                 End If
                 bntOk.Focus()
             Catch ex As Exception

@@ -48,7 +48,7 @@ Module mPublic
     Public OptionGridColWidth(,) As Integer
 
     Public xlAPP As Microsoft.Office.Interop.Excel.Application
-    Public XlBOok As Microsoft.Office.Interop.Excel.Workbook
+    Public XlBook As Microsoft.Office.Interop.Excel.Workbook
     Public XlSheet As Microsoft.Office.Interop.Excel.Worksheet
     Public BookName As String
     Public PreBookName As String
