@@ -41,7 +41,8 @@ Public Class cPrintPreview
     ''' bottom for the page number and puts the drawing position at the top.</summary>
     Public Sub Calculate(ByVal g As Graphics)
         Dim ps As Printing.PageSettings = doc.DefaultPageSettings
-        bounds = New RectangleF(ps.Margins.Left, ps.Margins.Top, ps.Bounds.Width - ps.Margins.Left - ps.Margins.Right, ps.Bounds.Height - ps.Margins.Top - ps.Margins.Bottom)
+        Dim width As Single = If(ps.Landscape, ps.PaperSize.Height, ps.PaperSize.Width), height As Single = If(ps.Landscape, ps.PaperSize.Width, ps.PaperSize.Height)
+        bounds = New RectangleF(ps.Margins.Left, ps.Margins.Top, width - ps.Margins.Left - ps.Margins.Right, height - ps.Margins.Top - ps.Margins.Bottom)
         lineHeight = textFont.GetHeight(g)
         bottomLimit = bounds.Bottom - If(pageNumbers, lineHeight * 2, 0)
         sheet += 1

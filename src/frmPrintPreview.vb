@@ -374,7 +374,8 @@ Public Class frmPrintPreview
     End Sub
     ''' <summary>
     ''' Prints straight from a PrintDialog bound to myPrintDocument. It skips SetupThePrinting, so
-    ''' neither the 40-unit margins nor the centring prompt apply here.
+    ''' neither the 40-unit margins nor the centring prompt apply here; before any print, the sheets
+    ''' are not centred.
     ''' </summary>
     Private Sub PrinterSetup()
         Dim dlgPrint As New PrintDialog()
@@ -387,6 +388,7 @@ Public Class frmPrintPreview
 
 
                 'Print the Document
+                If MyPrint Is Nothing Then MyPrint = New cPrintPreview(grdOption, myPrintDocument, False, True)
                 myPrintDocument.Print()
 
             End If

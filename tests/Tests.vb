@@ -221,7 +221,7 @@ Module Tests
         Check("exit writes PrintClosed", cmm.INI_Read("Print", "PrintClosed", strINIPath, "") = "True")
     End Sub
 
-    ' Print preview comes first, so Print and Printer setup show that it gives the document back.
+    ' Printer setup comes first, as from the start; Print after Print preview shows that it gives the document back.
     Sub Printing()
         Dim doc As Drawing.Printing.PrintDocument = CType(Field("myPrintDocument"), Drawing.Printing.PrintDocument)
         Dim pages As Integer
@@ -235,6 +235,9 @@ Module Tests
                                               End While
                                               Return Directory.Exists(pdfs) AndAlso Directory.GetFiles(pdfs).Length > count
                                           End Function
+        CType(Field("mnuPrintSetup"), ToolStripMenuItem).PerformClick()
+        Check("printer setup prints on OK, also before any print", pages = TypeIndex AndAlso printed())
+        pages = 0
         DriveNext("Print Preview", Sub(f)
                                        Pause(2000)
                                        f.Close()
@@ -244,24 +247,33 @@ Module Tests
         pages = 0
         CType(Field("mnuPrint"), ToolStripMenuItem).PerformClick()
         Check("print sends a page per type to the printer", pages = TypeIndex AndAlso Seen.Any(Function(s) s.StartsWith("Centered")) AndAlso printed())
-        Dim newest As String = Directory.GetFiles(pdfs).OrderBy(Function(f) File.GetLastWriteTime(f)).Last
-        Dim text As String = ""
-        For tries As Integer = 1 To 20
-            Dim pdftotext As Process = Process.Start(New ProcessStartInfo("pdftotext", """" & newest & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            text = pdftotext.StandardOutput.ReadToEnd
-            If text.Contains("Page 3") Then Exit For
-            Pause(500)
-        Next
+        ' The newest job's text, with each word's box when boxes, once its last sheet is written.
+        Dim read As Func(Of Boolean, String) = Function(boxes)
+                                                   Dim newest As String = Directory.GetFiles(pdfs).OrderBy(Function(f) File.GetLastWriteTime(f)).Last
+                                                   Dim output As String = ""
+                                                   For tries As Integer = 1 To 20
+                                                       Dim pdftotext As Process = Process.Start(New ProcessStartInfo("pdftotext", If(boxes, "-bbox ", "") & """" & newest & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                                                       output = pdftotext.StandardOutput.ReadToEnd
+                                                       If output.Contains(If(boxes, ">3<", "Page 3")) Then Exit For
+                                                       Pause(500)
+                                                   Next
+                                                   Return output
+                                               End Function
+        Dim text As String = read(False)
         Check("printed sheets hold the grid cells and the page number", text.Contains("PN-100") AndAlso text.Contains("Page 1"))
-        pages = 0
-        CType(Field("mnuPrintSetup"), ToolStripMenuItem).PerformClick()
-        Check("printer setup prints on OK", pages = TypeIndex AndAlso printed())
         DriveNext("Page Setup", Sub(f)
                                     Find(Of RadioButton)(f, "Landscape").Checked = True
                                     CType(f.AcceptButton, Button).PerformClick()
                                 End Sub)
         CType(Field("mnuPageSetup"), ToolStripMenuItem).PerformClick()
         Check("page setup keeps the chosen orientation", doc.DefaultPageSettings.Landscape)
+        pages = 0
+        CType(Field("mnuPrint"), ToolStripMenuItem).PerformClick()
+        ' All four margins are alike: the grid stands as far from the left edge as "Page 1" from the foot.
+        text = If(printed(), read(True), "")
+        Dim at As Func(Of String, Single) = Function(pattern) CSng(Val(System.Text.RegularExpressions.Regex.Match(text, pattern).Groups(1).Value))
+        Dim left As Single = at("xMin=""([\d.]+)""[^>]*>Side<"), foot As Single = at("<page width=""[\d.]+"" height=""([\d.]+)""") - at("yMax=""([\d.]+)"">Page<")
+        Check("in landscape each type prints on one sheet, inside the margins set", pages = TypeIndex AndAlso left > 0 AndAlso Math.Abs(left - foot) < 5)
     End Sub
 
     Sub ExportToExcel()
