@@ -379,6 +379,8 @@ Public Class frmPrintPreview
     ''' </summary>
     Private Sub PrinterSetup()
         Dim dlgPrint As New PrintDialog()
+        ' Mono's dialog, on OK, leaves a status controller on the document; it is put back after.
+        Dim controller As Printing.PrintController = myPrintDocument.PrintController
 
         'Open Print Dialog
         With dlgPrint
@@ -390,6 +392,7 @@ Public Class frmPrintPreview
                 'Print the Document
                 If MyPrint Is Nothing Then MyPrint = New cPrintPreview(grdOption, myPrintDocument, False, True)
                 myPrintDocument.Print()
+                myPrintDocument.PrintController = controller
 
             End If
         End With

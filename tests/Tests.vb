@@ -227,23 +227,28 @@ Module Tests
         Dim pages As Integer
         AddHandler doc.PrintPage, Sub() pages += 1
         Dim pdfs As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
-        Dim printed As Func(Of Boolean) = Function()
-                                              Dim count As Integer = If(Directory.Exists(pdfs), Directory.GetFiles(pdfs).Length, 0)
-                                              Dim until As Date = Now.AddSeconds(20)
-                                              While Now < until AndAlso Not (Directory.Exists(pdfs) AndAlso Directory.GetFiles(pdfs).Length > count)
-                                                  Pause(200)
-                                              End While
-                                              Return Directory.Exists(pdfs) AndAlso Directory.GetFiles(pdfs).Length > count
-                                          End Function
+        Dim jobs As Func(Of Integer) = Function() If(Directory.Exists(pdfs), Directory.GetFiles(pdfs).Length, 0)
+        ' Whether a new PDF comes within the seconds given, counted from the jobs there were before.
+        Dim printedSince As Func(Of Integer, Integer, Boolean) = Function(count, seconds)
+                                                                     Dim until As Date = Now.AddSeconds(seconds)
+                                                                     While Now < until AndAlso jobs() <= count
+                                                                         Pause(200)
+                                                                     End While
+                                                                     Return jobs() > count
+                                                                 End Function
+        Dim printed As Func(Of Boolean) = Function() printedSince(jobs(), 20)
+        ' Its OK button is pressed, as by a user: Mono's dialog then wraps the document's controller.
+        DriveNext("Print", Sub(f) Find(Of Button)(f, "OK").PerformClick())
         CType(Field("mnuPrintSetup"), ToolStripMenuItem).PerformClick()
         Check("printer setup prints on OK, also before any print", pages = TypeIndex AndAlso printed())
         pages = 0
+        Dim before As Integer = jobs()
         DriveNext("Print Preview", Sub(f)
                                        Pause(2000)
                                        f.Close()
                                    End Sub)
         CType(Field("mnuPrintPreview"), ToolStripMenuItem).PerformClick()
-        Check("print preview draws a page per type", pages = TypeIndex)
+        Check("print preview draws a page per type, and after printer setup sends nothing to the printer", pages = TypeIndex AndAlso Not printedSince(before, 8))
         pages = 0
         CType(Field("mnuPrint"), ToolStripMenuItem).PerformClick()
         Check("print sends a page per type to the printer", pages = TypeIndex AndAlso Seen.Any(Function(s) s.StartsWith("Centered")) AndAlso printed())
